@@ -43,6 +43,10 @@ Module Uninstall
                 ' DeleteSPs must run before DeleteReports because GetDatabaseName fills gsServer,
                 ' and the CM07 report server URL is built from it.
                 DeleteSPs()
+                DeleteTables()
+                DeleteViews()
+                DeleteSynonyms()
+                DeleteFunctions()
                 DeleteReports()
             End If
             ' Silent mode never sets gbUninstallPkg, so the package is removed only when the form
@@ -90,6 +94,53 @@ Module Uninstall
                 frmMain.ShowDialog()
             End If
         End If
+    End Sub
+
+    ''' <summary>
+    ''' Reads the report list at gsFileName. Reports and their SQL entries are both 1-based, and each
+    ''' report points at its first SQL entry with iSQLEntryPoint.
+    ''' </summary>
+    Private Sub ReadXMLFile()
+        Try
+            Dim oDoc As New Xml.XmlDocument
+            giReportCount = 0
+            giTotalSQL = 0
+            ReDim gsListofReports(0)
+            ReDim goSQL(0)
+            oDoc.Load(gsFileName)
+            For Each oReport As Xml.XmlNode In oDoc.SelectNodes("/Reports/Report")
+                giReportCount = giReportCount + 1
+                ReDim Preserve gsListofReports(giReportCount)
+                gsListofReports(giReportCount).sName = oReport.Attributes("Name").Value
+                gsListofReports(giReportCount).iSQLEntryPoint = giTotalSQL + 1
+                For Each oSQL As Xml.XmlNode In oReport.SelectNodes("SQL")
+                    giTotalSQL = giTotalSQL + 1
+                    ReDim Preserve goSQL(giTotalSQL)
+                    goSQL(giTotalSQL).sName = oSQL.Attributes("Name").Value
+                    gsListofReports(giReportCount).iNumSQL = gsListofReports(giReportCount).iNumSQL + 1
+                Next
+            Next
+        Catch ex As Exception
+            AddLine("Error in ReadXMLFile: " & ex.Message, 3)
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' Every XML file beside the exe is one EWR report list; each is read and its stored procedures
+    ''' and reports removed in turn.
+    ''' </summary>
+    Private Sub ReadEWRXMLFiles()
+        Try
+            For Each sFile As String In My.Computer.FileSystem.GetFiles(Application.StartupPath, FileIO.SearchOption.SearchTopLevelOnly, "*.xml")
+                gsFileName = sFile
+                AddLine("Uninstalling: " & gsFileName, 1)
+                ReadXMLFile()
+                DeleteSPs()
+                DeleteReports()
+            Next
+        Catch ex As Exception
+            AddLine("Error in ReadEWRXMLFiles: " & ex.Message, 3)
+        End Try
     End Sub
 
     ''' <summary>

@@ -1,0 +1,9 @@
+Public Class frmMain
+
+    Private Sub btnUninstall_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnUninstall.Click
+        gbUninstallReports = chkReports.Checked
+        gbUninstallInventory = chkInventory.Checked
+        gbUninstallPkg = chkPackage.Checked
+        REPORT_CREATOR()
+    End Sub
+End Class
