@@ -16,6 +16,7 @@ Public Class Database
     Public Sub New(ByVal sCatalog As String, ByVal iPort As Integer)
         msCatalog = sCatalog
         moListener = New TcpListener(IPAddress.Loopback, iPort)
+        moListener.Server.SetSocketOption(SocketOptionLevel.Socket, SocketOptionName.ReuseAddress, True)
         moListener.Start()
         Dim oThread As New Threading.Thread(AddressOf AcceptClients) With {.IsBackground = True}
         oThread.Start()
