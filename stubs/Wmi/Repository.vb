@@ -75,24 +75,24 @@ Namespace IxlaRio.Wmi
         End Function
 
         Public Overrides Function TryGetMember(ByVal binder As GetMemberBinder, ByRef result As Object) As Boolean
-            Return TryInvokeMember(Nothing, binder.Name, result)
+            result = Member(binder.Name)
+            Return True
         End Function
 
         Public Overrides Function TryInvokeMember(ByVal binder As InvokeMemberBinder, ByVal args() As Object, ByRef result As Object) As Boolean
-            Return TryInvokeMember(binder, binder.Name, result)
+            result = Member(binder.Name)
+            Return True
         End Function
 
-        Private Overloads Function TryInvokeMember(ByVal binder As Object, ByVal sName As String, ByRef result As Object) As Boolean
+        Private Function Member(ByVal sName As String) As Object
             Select Case sName.ToUpperInvariant()
                 Case "PATH_"
-                    result = New With {.Path = msPath}
+                    Return New With {.Path = msPath}
                 Case "DELETE_"
                     Repository.Delete(msNamespace, moInstance)
-                    result = Nothing
-                Case Else
-                    result = Item(sName)
+                    Return Nothing
             End Select
-            Return True
+            Return Item(sName)
         End Function
     End Class
 
