@@ -78,7 +78,7 @@ Namespace System.Management
                 Dim k = Text.RegularExpressions.Regex.Match(sKey, "^\s*(\w+)\s*=\s*'(.*)'\s*$")
                 oFound = oFound.Where(Function(i) IxlaRio.Wmi.Repository.Matches(i, k.Groups(1).Value, k.Groups(2).Value)).ToList()
             Next
-            If Not oFound.Any() Then Throw New InvalidOperationException("Not found")
+            If Not oFound.Any() Then Throw New Runtime.InteropServices.COMException("Not found", &H80041002)
             IxlaRio.Wmi.Repository.Delete(m.Groups(1).Value, oFound.First())
         End Sub
     End Class
