@@ -73,11 +73,7 @@ Namespace System.Management
         ''' <summary>Path: [\\server]\namespace:Class.Key='value'[,Key='value']</summary>
         Public Sub Delete()
             Dim m = Text.RegularExpressions.Regex.Match(msPath, "^(?:\\\\[^\\]+)?\\?([^:]+):(\w+)\.(.+)$")
-            Dim oFound = IxlaRio.Wmi.Repository.Instances(m.Groups(1).Value, m.Groups(2).Value)
-            For Each sKey In m.Groups(3).Value.Split(","c)
-                Dim k = Text.RegularExpressions.Regex.Match(sKey, "^\s*(\w+)\s*=\s*'(.*)'\s*$")
-                oFound = oFound.Where(Function(i) IxlaRio.Wmi.Repository.Matches(i, k.Groups(1).Value, k.Groups(2).Value)).ToList()
-            Next
+            Dim oFound = IxlaRio.Wmi.Repository.Filter(IxlaRio.Wmi.Repository.Instances(m.Groups(1).Value, m.Groups(2).Value), m.Groups(3).Value.Split(","c))
             If Not oFound.Any() Then Throw New Runtime.InteropServices.COMException("Not found", &H80041002)
             IxlaRio.Wmi.Repository.Delete(m.Groups(1).Value, oFound.First())
         End Sub

@@ -23,24 +23,22 @@ Namespace IxlaRio.Wmi
             Return FindNamespace(Load(), sNamespace).Elements("Class").Where(Function(c) String.Equals(c.@Name, sClass, StringComparison.OrdinalIgnoreCase)).Elements("Instance")
         End Function
 
-        Public Function Matches(ByVal oInstance As XElement, ByVal sProperty As String, ByVal sValue As String) As Boolean
-            Dim oAttr = oInstance.Attributes().FirstOrDefault(Function(a) String.Equals(a.Name.LocalName, sProperty, StringComparison.OrdinalIgnoreCase))
-            Return oAttr IsNot Nothing AndAlso String.Equals(oAttr.Value, sValue, StringComparison.OrdinalIgnoreCase)
+        ''' <summary>Keeps the instances that meet every "property = 'value'" term, compared without case.</summary>
+        Public Function Filter(ByVal oFound As IEnumerable(Of XElement), ByVal sTerms As IEnumerable(Of String)) As List(Of XElement)
+            For Each sTerm In sTerms
+                Dim t = Regex.Match(sTerm, "^\s*(\w+)\s*=\s*'([^']*)'\s*$")
+                If Not t.Success Then Throw New Runtime.InteropServices.COMException("Invalid query", &H80041017)
+                oFound = oFound.Where(Function(i) i.Attributes().Any(Function(a) String.Equals(a.Name.LocalName, t.Groups(1).Value, StringComparison.OrdinalIgnoreCase) AndAlso String.Equals(a.Value, t.Groups(2).Value, StringComparison.OrdinalIgnoreCase))).ToList()
+            Next
+            Return oFound.ToList()
         End Function
 
         ''' <summary>SELECT props|* FROM class [WHERE p = 'v' AND ...]</summary>
         Public Function Query(ByVal sNamespace As String, ByVal sQuery As String) As List(Of Object)
             Dim m = Regex.Match(sQuery, "^\s*select\s+.+?\s+from\s+(\w+)(?:\s+where\s+(.+?))?\s*$", RegexOptions.IgnoreCase)
             If Not m.Success Then Throw New Runtime.InteropServices.COMException("Invalid query", &H80041017)
-            Dim oFound = Instances(sNamespace, m.Groups(1).Value)
-            If m.Groups(2).Success Then
-                For Each sTerm In Regex.Split(m.Groups(2).Value, "\s+and\s+", RegexOptions.IgnoreCase)
-                    Dim t = Regex.Match(sTerm, "^\s*(\w+)\s*=\s*'([^']*)'\s*$")
-                    If Not t.Success Then Throw New Runtime.InteropServices.COMException("Invalid query", &H80041017)
-                    oFound = oFound.Where(Function(i) Matches(i, t.Groups(1).Value, t.Groups(2).Value)).ToList()
-                Next
-            End If
-            Return oFound.Select(Function(i) CObj(New WbemObject(sNamespace, i))).ToList()
+            Dim sTerms = If(m.Groups(2).Success, Regex.Split(m.Groups(2).Value, "\s+and\s+", RegexOptions.IgnoreCase), {})
+            Return Filter(Instances(sNamespace, m.Groups(1).Value), sTerms).Select(Function(i) CObj(New WbemObject(sNamespace, i))).ToList()
         End Function
 
         ''' <summary>Removes the stored instance equal to oInstance and saves the file.</summary>
