@@ -102,7 +102,8 @@ Module GeneralModule
         Dim sLogFileName As String
         Dim iTotal, iCount As Integer
 
-        ' GetTempFileName creates an empty file in the temp folder; only its folder part is used.
+        ' GetTempFileName creates an empty file in the temp folder; only its folder part is used,
+        ' and the file is deleted below.
         sLogFileName = My.Computer.FileSystem.GetTempFileName
 
         iTotal = sLogFileName.Length()
@@ -115,6 +116,7 @@ Module GeneralModule
             iCount = iCount + 1
         End While
         gsLogFileName = sLogFileName.Remove(iTotal, iCount) & "\ES_Uninstall.log"
+        My.Computer.FileSystem.DeleteFile(sLogFileName)
 
     End Sub
 
@@ -126,7 +128,7 @@ Module GeneralModule
 
         sValue = "Software\\Microsoft\\SMS\\Client\\Configuration\\Client Properties"
 
-        oRegKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey(sValue, True)
+        oRegKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey(sValue, False)
         'Reads the registry key value that holds the local SMS path
         If Not oRegKey Is Nothing Then
             ' The stored path is joined directly to "logs\", so it must end with a backslash.
@@ -307,20 +309,20 @@ Module GeneralModule
                 y = y.OpenSubKey("SOFTWARE\Ralrato\Warranty_Information_Reporting_v3")
             End If
             ' If neither view has the key, y is Nothing and this throws. The catch logs an error
-            ' and gsProgram keeps its value.
+            ' and gsProgram keeps its value for the check after it.
             gsFileName = CStr(y.GetValue("RDL_Location")) & "WIRv3.xml"
             If My.Computer.FileSystem.FileExists(gsFileName) Then
-                gsProgram = "WIR"
+                gsProgram = "WIRv3"
                 gsProductName = "WIR"
-                AddLine("Uninstalling WIR", 1)
+                AddLine("Uninstalling WIR3", 1)
                 Exit Sub
-            End If
-            If gsProgram = "" Then
-                Application.Exit()
             End If
         Catch ex As Exception
             AddLine("Error in DeterminProgram: " & ex.Message, 3)
         End Try
+        If gsProgram = "" Then
+            Application.Exit()
+        End If
 
 
     End Sub

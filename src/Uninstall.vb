@@ -159,6 +159,8 @@ Module Uninstall
                 Return "Monitor Information Reporting"
             ElseIf gsFileName.ToUpper.Contains("WIRV3.XML") Or gsFileName.ToUpper.Contains("3.5") Then
                 Return "Warranty Information Reporting v3"
+            ElseIf gsFileName.ToUpper.Contains("WIR.XML") Then
+                Return "Warranty Information Reporting"
             ElseIf gsFileName.Contains("Adobe.xml") Then
                 Return "Enhanced Web Reporting"
             End If
@@ -180,7 +182,7 @@ Module Uninstall
                 Return "class ES_MIRv5"
             ElseIf gsFileName.ToUpper.Contains("MIR.XML") Then
                 Return "Monitor Information Reporting"
-            ElseIf gsFileName.ToUpper.Contains("WIR.XML") Then
+            ElseIf gsFileName.ToUpper.Contains("WIR.XML") Or gsFileName.ToUpper.Contains("WIRV3.XML") Then
                 Return "class ES_Warranty3"
             ElseIf gsFileName.Contains("Adobe.xml") Then
                 Return "Enhanced Web Reporting"
@@ -284,7 +286,7 @@ Module Uninstall
                 Dim sbracket As String
                 Dim iParPos As Integer
                 ' The last "[" before the class starts the qualifier block above it. Without one,
-                ' Substring(-1) throws, and the text is written back unchanged.
+                ' Substring(-1) throws, and the working copy is left unchanged.
                 iParPos = sFirst.LastIndexOf("[")
                 sbracket = sFirst.Substring(iParPos)
                 ' Dropping the two characters before "[" removes the line break. It is added back
@@ -304,19 +306,17 @@ Module Uninstall
                 End If
                 sLine = sNewLine & vbCrLf & sbracket & sSecond
             End If
+            RecreateMOFFile(sLine)
             AddLine("smsDef.MOF edit of turned off", 1)
         Catch ex As Exception
             AddLine("Error in EditMOF: " & ex.Message, 3)
         End Try
-        ' Runs after the Catch as well, so whatever sLine holds at that point is what gets
-        ' written.
-        RecreateMOFFile(sLine)
     End Sub
 
     ''' <summary>
     ''' The working copy becomes &lt;sType&gt;Edited.mof, the live file is moved aside, and the
     ''' edited file then takes the live name. The live name is therefore free before the last
-    ''' rename.
+    ''' rename. When the first rename fails, nothing is moved.
     ''' </summary>
     Private Sub RenameMOF(ByVal sType As String)
         Dim [sTop] As String = msPathToEdit
@@ -326,6 +326,7 @@ Module Uninstall
             My.Computer.FileSystem.RenameFile(msPathToEdit, sType & "Edited.mof")
         Catch ex As Exception
             MsgBox(ex.Message, MsgBoxStyle.OkOnly, "Warranty Information Reporting Setup")
+            Exit Sub
         End Try
 
         bRenamed = False
@@ -676,8 +677,8 @@ Module Uninstall
     End Sub
 
     ''' <summary>
-    ''' A new connection with Windows authentication is opened for every statement. Only
-    ''' SqlException is caught, so a failure to open still throws to the caller.
+    ''' A new connection with Windows authentication is opened, and closed, for every statement.
+    ''' Only SqlException is caught, so a failure to open still throws to the caller.
     ''' </summary>
     Private Sub ExecuteSQLStmt(ByVal sql As String, ByVal sName As String)
         ' Create New SqlConnection object by using the parametarized constructor that accepts connectionstring 
@@ -700,6 +701,7 @@ Module Uninstall
             AddLine("Sql query: " & sql, 1)
         End Try
         goCmd.Dispose()
+        goConn.Close()
     End Sub
 
     ''' <summary>
@@ -951,8 +953,9 @@ Module Uninstall
         Dim oNetwork = CreateObject("WScript.NetWork")
         If UCase(oNetwork.ComputerName) = UCase(server) Then
             Dim sAdmin As Boolean = True
-            userName = "exampledomain\administrator"
-            userPassword = "<password>"
+            ' No credentials are built in; the connection runs as the current user.
+            userName = ""
+            userPassword = ""
             server = "\\server.example"
         End If
         Dim objServices = objSWbemLocator.ConnectServer(server, "root\sms", userName, userPassword)

@@ -12,6 +12,12 @@ Public Class UninstallTests
         Return moSite.Text(sFile).Split({vbLf}, StringSplitOptions.RemoveEmptyEntries)
     End Function
 
+    Private Sub MakeCM07()
+        moSite.Edit("data/repository.xml", "Version=""5.00.7958.1000"" BuildNumber=""7958""", "Version=""4.00.6487.2000"" BuildNumber=""6487""")
+        moSite.Edit("data/repository.xml", "localhost,14330", "localhost")
+        moSite.Edit("data/settings.txt", "SqlPort=14330" & vbLf & "HttpPort=8080", "SqlPort=1433" & vbLf & "HttpPort=80")
+    End Sub
+
     Private Function InventoryClasses() As String()
         Return System.Xml.Linq.XDocument.Parse(moSite.Text("data/repository.xml")).Descendants("Class").Where(Function(c) c.@Name = "SMS_InventoryClass").Elements().Select(Function(i) i.@SMSClassID).ToArray()
     End Function
@@ -101,9 +107,7 @@ Public Class UninstallTests
 
     <Fact>
     Public Sub CM07TurnsTheClassOffInSmsDefMofAndReachesReportsOverHttp()
-        moSite.Edit("data/repository.xml", "Version=""5.00.7958.1000"" BuildNumber=""7958""", "Version=""4.00.6487.2000"" BuildNumber=""6487""")
-        moSite.Edit("data/repository.xml", "localhost,14330", "localhost")
-        moSite.Edit("data/settings.txt", "SqlPort=14330" & vbLf & "HttpPort=8080", "SqlPort=1433" & vbLf & "HttpPort=80")
+        MakeCM07()
         Dim sOriginal = moSite.Text("sms/inboxes/clifiles.src/hinv/sms_def.mof")
         Dim sLog = moSite.Run("/SILENT")
         Assert.Contains("[This is:CM07]", sLog)
@@ -115,6 +119,40 @@ Public Class UninstallTests
         Assert.Matches("\[SMS_Report\(FALSE\),\s+SMS_Group_Name \(""Monitor Information v5""\),\s+SMS_Class_ID   \(""Ralrato\|MIR_v5\|1.0""\) \]\s+class ES_MIRv5", sMof)
         Assert.Contains("[ SMS_Report     (TRUE)," & vbLf & "  SMS_Group_Name (""System Console Usage"")", sMof.Replace(vbCr, ""))
         Assert.Equal(3, InventoryClasses().Length)
+    End Sub
+
+    <Fact>
+    Public Sub CM07TurnsWIRv3OffAlsoWhenTheInstallersBackupIsThere()
+        MakeCM07()
+        File.Move(Path.Combine(moSite.Folder, "MIRv5.xml"), Path.Combine(moSite.Folder, "WIRv3.xml"))
+        Dim sHinv = Path.Combine(moSite.Folder, "sms/inboxes/clifiles.src/hinv")
+        File.Copy(Path.Combine(sHinv, "sms_def.mof"), Path.Combine(sHinv, "sms_defBackup.mof"))
+        File.AppendAllText(Path.Combine(sHinv, "sms_def.mof"), vbCrLf & "[ SMS_Report (TRUE)," & vbCrLf & "  SMS_Class_ID (""Ralrato|Warranty3|1.0"") ]" & vbCrLf & "class ES_Warranty3 : SMS_Class_Template" & vbCrLf & "{" & vbCrLf & "};" & vbCrLf)
+        moSite.Run("/SILENT")
+        Assert.Matches("\[SMS_Report\(FALSE\),\s+SMS_Class_ID \(""Ralrato\|Warranty3\|1.0""\) \]\s+class ES_Warranty3", File.ReadAllText(Path.Combine(sHinv, "sms_def.mof")))
+    End Sub
+
+    <Theory>
+    <InlineData("WIR.xml", "WIR", "Warranty Information Reporting")>
+    <InlineData("rdl/WIRv3.xml", "WIR3", "Warranty Information Reporting v3")>
+    Public Sub WIRIsFoundBesideTheExeOrThroughItsRegistryLocationAndItsReportsRemoved(ByVal sList As String, ByVal sProduct As String, ByVal sFolder As String)
+        Dim sKey = Path.Combine(moSite.Folder, "registry/LocalMachine/software/ralrato/warranty_information_reporting_v3")
+        File.Delete(Path.Combine(moSite.Folder, "MIRv5.xml"))
+        Directory.CreateDirectory(Path.Combine(moSite.Folder, "rdl"))
+        File.WriteAllText(Path.Combine(moSite.Folder, sList), "<Reports><Report Name=""Warranty Summary""/></Reports>")
+        Directory.CreateDirectory(sKey)
+        File.WriteAllText(Path.Combine(sKey, "values.xml"), "<values><value name=""RDL_Location"" type=""string"">" & moSite.Folder & "/rdl\</value></values>")
+        File.AppendAllText(Path.Combine(moSite.Folder, "data/reports.txt"), "/ConfigMgr_ABC/" & sFolder & vbLf & "/ConfigMgr_ABC/" & sFolder & "/Warranty Summary" & vbLf)
+        Assert.Contains("[Uninstalling " & sProduct & "]", moSite.Run("/SILENT"))
+        Assert.DoesNotContain("Warranty", moSite.Text("data/reports.txt"))
+    End Sub
+
+    <Fact>
+    Public Sub WithNoProductFoundTheFormIsNotShown()
+        File.Delete(Path.Combine(moSite.Folder, "MIRv5.xml"))
+        Dim sLog = moSite.Run("")
+        Assert.Contains("[Error in DeterminProgram: ", sLog)
+        Assert.DoesNotContain("Uninstalling", sLog)
     End Sub
 
     <Fact>
