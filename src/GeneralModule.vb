@@ -58,21 +58,19 @@ Module GeneralModule
     Private Sub GetWMIOS()
         'Access WMI to get the OS information.
         Dim oMgmt As New System.Management.ManagementObjectSearcher
-        Dim objBios As System.Management.ManagementObject
+        Dim objOS As System.Management.ManagementObject
         Dim osName As String
-        Dim osHotfix As String
-
-        objBios = New System.Management.ManagementObject
+        Dim osVersion As String
 
         'Set for Operating System Value
         oMgmt.Query.QueryString = "Select * from win32_OperatingSystem"
 
         ' Each instance returned adds two lines, one for the name and one for the version.
-        For Each objBios In oMgmt.Get
-            osName = objBios("name").ToString
-            osHotfix = objBios("version").ToString
+        For Each objOS In oMgmt.Get
+            osName = objOS("name").ToString
+            osVersion = objOS("version").ToString
             AddLine("OS (WMI)): " & osName, 1)
-            AddLine("OS version: " & osHotfix, 1)
+            AddLine("OS version: " & osVersion, 1)
         Next
 
 
@@ -240,7 +238,7 @@ Module GeneralModule
 
         writer.Close()
 
-        CheckLogfile(CLng(iMaxsize))
+        CheckLogfile(iMaxsize)
 
     End Sub
 
@@ -301,16 +299,16 @@ Module GeneralModule
 
             ' The 32-bit registry view is tried first, then the 64-bit one, so the key is found
             ' whichever view the installer used.
-            Dim y As Microsoft.Win32.RegistryKey = Microsoft.Win32.RegistryKey.OpenBaseKey(Microsoft.Win32.RegistryHive.LocalMachine, Microsoft.Win32.RegistryView.Registry32)
+            Dim oRegKey As Microsoft.Win32.RegistryKey = Microsoft.Win32.RegistryKey.OpenBaseKey(Microsoft.Win32.RegistryHive.LocalMachine, Microsoft.Win32.RegistryView.Registry32)
 
-            y = y.OpenSubKey("SOFTWARE\Ralrato\Warranty_Information_Reporting_v3")
-            If y Is Nothing Then
-                y = Microsoft.Win32.RegistryKey.OpenBaseKey(Microsoft.Win32.RegistryHive.LocalMachine, Microsoft.Win32.RegistryView.Registry64)
-                y = y.OpenSubKey("SOFTWARE\Ralrato\Warranty_Information_Reporting_v3")
+            oRegKey = oRegKey.OpenSubKey("SOFTWARE\Ralrato\Warranty_Information_Reporting_v3")
+            If oRegKey Is Nothing Then
+                oRegKey = Microsoft.Win32.RegistryKey.OpenBaseKey(Microsoft.Win32.RegistryHive.LocalMachine, Microsoft.Win32.RegistryView.Registry64)
+                oRegKey = oRegKey.OpenSubKey("SOFTWARE\Ralrato\Warranty_Information_Reporting_v3")
             End If
-            ' If neither view has the key, y is Nothing and this throws. The catch logs an error
-            ' and gsProgram keeps its value for the check after it.
-            gsFileName = CStr(y.GetValue("RDL_Location")) & "WIRv3.xml"
+            ' If neither view has the key, oRegKey is Nothing and this throws. The catch logs an
+            ' error and gsProgram keeps its value for the check after it.
+            gsFileName = CStr(oRegKey.GetValue("RDL_Location")) & "WIRv3.xml"
             If My.Computer.FileSystem.FileExists(gsFileName) Then
                 gsProgram = "WIRv3"
                 gsProductName = "WIR"

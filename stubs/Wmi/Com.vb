@@ -53,9 +53,6 @@ Namespace System.Management
         Private ReadOnly moObject As Object
         Private ReadOnly msPath As String
 
-        Public Sub New()
-        End Sub
-
         Public Sub New(ByVal sPath As String)
             msPath = sPath
         End Sub
