@@ -10,7 +10,7 @@ Imports System.Reflection
 
 ''' <summary>
 ''' Uninstall steps share state through module fields and globals, so the call order in Main and
-''' REPORT_CREATOR matters. Later steps read values that earlier steps set.
+''' RunUninstall matters. Later steps read values that earlier steps set.
 ''' </summary>
 Module Uninstall
 
@@ -29,7 +29,7 @@ Module Uninstall
     ''' <summary>
     ''' Main subroutine that manages the complete uninstall process from start to finish.
     ''' </summary>
-    Public Sub REPORT_CREATOR()
+    Public Sub RunUninstall()
         ' EWRv4 and EWRv5 only read their XML files here. The stored procedure, report, package
         ' and inventory steps below run only for other products.
         If gsProductName = "EWRv4" Or gsProductName = "EWRv5" Then
@@ -82,13 +82,12 @@ Module Uninstall
             DetermineProgram()
             ' With /SILENT, reports and inventory are removed without the form. The XML file name
             ' comes from gsProgram, so DetermineProgram must run first.
-            Dim sResult = ReadCommandLine("/SILENT")
-            If sResult = True Then
+            If ReadCommandLine("/SILENT") Then
                 gbSilent = True
                 gsFileName = Application.StartupPath & "\" & gsProgram & ".xml"
                 gbUninstallInventory = True
                 gbUninstallReports = True
-                REPORT_CREATOR()
+                RunUninstall()
             Else
                 gsFileName = Application.StartupPath & "\" & gsProgram & ".xml"
                 frmMain.ShowDialog()
@@ -298,10 +297,7 @@ Module Uninstall
                 If InStr(sbracket, "SMS_Report", CompareMethod.Binary) <> 0 Then
                     iParPos = sbracket.IndexOf(")")
                     If iParPos > 0 Then
-                        sbracket.Substring(0, iParPos)
-                        Dim sScnd As String = "[SMS_Report(FALSE"
-                        sbracket = sbracket.Substring(iParPos)
-                        sbracket = sScnd & sbracket
+                        sbracket = "[SMS_Report(FALSE" & sbracket.Substring(iParPos)
                     End If
                 End If
                 sLine = sNewLine & vbCrLf & sbracket & sSecond
@@ -319,7 +315,6 @@ Module Uninstall
     ''' rename. When the first rename fails, nothing is moved.
     ''' </summary>
     Private Sub RenameMOF(ByVal sType As String)
-        Dim [sTop] As String = msPathToEdit
         Dim iCount As Integer
         Dim bRenamed As Boolean
         Try
@@ -346,7 +341,7 @@ Module Uninstall
             End Try
         Next
         If Not bRenamed Then
-            My.Computer.FileSystem.DeleteFile([sTop])
+            My.Computer.FileSystem.DeleteFile(msPathToEdit)
             My.Computer.FileSystem.RenameFile(msPath, sType & "Backup.mof")
         End If
         My.Computer.FileSystem.RenameFile(msPathEdited, sType & ".mof")
@@ -358,14 +353,10 @@ Module Uninstall
     ''' empty file.
     ''' </summary>
     Private Sub RecreateMOFFile(ByVal sLine As String)
-        Dim iCount As Integer
         Dim iPositionR As Integer
         Dim fs1 As New FileStream(msPathToEdit, FileMode.Create)
         Dim streamWriter1 As StreamWriter = New StreamWriter(fs1)
 
-        'Find position of vbCrLf in the first line. 
-        iPositionR = sLine.IndexOfAny(vbCrLf)
-        Dim sFirstline As String
         Dim sSubLine As String
         Try
             Do While sLine <> ""     'Read to end of file
@@ -393,26 +384,25 @@ Module Uninstall
     ''' EditMOF and RenameMOF.
     ''' </summary>
     Private Sub BackupMOF(ByVal sType As String)
-        Dim s As String
         Dim iCount As Integer
-        Dim bRemoved As Boolean
+        Dim bFound As Boolean
         Try
             If My.Computer.FileSystem.FileExists(msPathToEdit) Then
                 Dim sOutPath As String
                 Dim sOutName As String
-                bRemoved = False
+                bFound = False
                 For iCount = 1 To 10
                     sOutPath = My.Computer.FileSystem.GetParentPath(msPathToEdit)
                     sOutName = sType & iCount.ToString & ".mof"
                     If Not My.Computer.FileSystem.FileExists(sOutPath & "\" & sOutName) Then
                         msPathToEdit = sOutPath & "\" & sOutName
-                        bRemoved = True
+                        bFound = True
                         Exit For
                     End If
                 Next
                 ' With all ten numbered names taken, the existing <sType>.mof is deleted and
                 ' reused.
-                If Not bRemoved Then
+                If Not bFound Then
                     My.Computer.FileSystem.DeleteFile(msPathToEdit)
                 End If
             End If
@@ -697,7 +687,7 @@ Module Uninstall
         Try
             goCmd.ExecuteNonQuery()
         Catch ex As SqlException
-            AddLine("Error handler triggered in ExecuteSQLStmt: " & ex.Message.ToString & sName, 3)
+            AddLine("Error handler triggered in ExecuteSQLStmt: " & ex.Message & sName, 3)
             AddLine("Sql query: " & sql, 1)
         End Try
         goCmd.Dispose()
@@ -713,7 +703,6 @@ Module Uninstall
         'This function determines the database name and server.
         Try
             Dim sQuery As String
-            Dim objService As Object = Nothing
             Dim objInstance As Object
             Dim objItems As Object
             Dim sString As String = Nothing
@@ -817,7 +806,6 @@ Module Uninstall
         'This routine verifies the SCCM Version
         Try
             Dim sQuery As String
-            Dim objService As Object = Nothing
             Dim objInstance As Object
             Dim objItems As Object
             Dim sString As String
@@ -922,8 +910,7 @@ Module Uninstall
             ' property name is accepted, and the last match wins.
             gsSRSFolder = ""
             Dim sQuery As String
-            Dim objWMIService As Object = Nothing
-            Dim swbemObject, objSubClass, objItems As Object
+            Dim objItems As Object
             Dim objInstance, objProp As Object
             sQuery = "Select Props from SMS_SCI_SysResUse where sitecode='" & gsSiteCode & "' and rolename='SMS SRS Reporting Point'"
             objItems = goConnection.ExecQuery(sQuery, , wbemFlagReturnImmediately)
@@ -952,7 +939,6 @@ Module Uninstall
         objSWbemLocator.Security_.AuthenticationLevel = 6 'set authentication level
         Dim oNetwork = CreateObject("WScript.NetWork")
         If UCase(oNetwork.ComputerName) = UCase(server) Then
-            Dim sAdmin As Boolean = True
             ' No credentials are built in; the connection runs as the current user.
             userName = ""
             userPassword = ""
@@ -968,7 +954,6 @@ Module Uninstall
             Dim oSCCM_Entry_Points As Object = objServices.InstancesOf("SMS_ProviderLocation")
             For Each ProviderLocation In oSCCM_Entry_Points
                 If ProviderLocation.ProviderForLocalSite = True Then
-Set_Objects:
                     'If Connection is successful set the objects as Object
                     objServices = objSWbemLocator.ConnectServer(ProviderLocation.Machine, "root\sms\site_" & ProviderLocation.SiteCode, userName, userPassword)
                     ' gsSiteCode is set here and is used by every later site query.

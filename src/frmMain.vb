@@ -4,6 +4,6 @@ Public Class frmMain
         gbUninstallReports = chkReports.Checked
         gbUninstallInventory = chkInventory.Checked
         gbUninstallPkg = chkPackage.Checked
-        REPORT_CREATOR()
+        RunUninstall()
     End Sub
 End Class
